@@ -64,15 +64,6 @@ Module Cti_Module
     Public sw As StreamWriter
 
     'INiの読み込み・書き込みのAPIをラップして使いやすくした
-    Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" _
-        (ByVal lpApplicationName As String, ByVal lpKeyName As String,
-         ByVal lpDefault As String, ByVal lpReturnedString As String,
-         ByVal nSize As Int32, ByVal lpFileName As String) As Int32
-
-    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" _
-        (ByVal lpApplicationName As String, ByVal lpKeyName As String,
-         ByVal lpString As String, ByVal lpFileName As String) As Int32
-
     ''' <summary>
     ''' GetPrivateProfileString returns Defaults when the section, key or file is absent.
     ''' </summary>

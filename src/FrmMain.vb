@@ -847,7 +847,7 @@ Public Class FrmMain
             Dim tmp As String
             Dim Tmp2 As String
 
-            tmp = wClient.DownloadString("http://192.168.1.1/cas_tel_list/")   ' NTT WEBサーバーより一覧ページの内容を取得
+            tmp = wClient.DownloadString("http://" & My.Settings.HomeGatewayIP & "/cas_tel_list/")   ' NTT WEBサーバーより一覧ページの内容を取得
 
             Dim sr As New StringReader(tmp)
             Tmp2 = sr.ReadLine()
@@ -887,7 +887,7 @@ Public Class FrmMain
 
         'ここから内線電話の登録処理
         Dim myMac As String = GetMacAddress()
-        Dim IdTelUri As String = "http://192.168.1.1/cas_tel_conf/"    ' NTT web server の登録 URI
+        Dim IdTelUri As String = "http://" & My.Settings.HomeGatewayIP & "/cas_tel_conf/"    ' NTT web server の登録 URI
         Dim wClient2 As New WebClient()
         Dim postData As New Collections.Specialized.NameValueCollection From {
                         {"id", myMac},
@@ -922,7 +922,7 @@ Public Class FrmMain
 
         ' Port番号等をデフォールト値に登録。
         My_Port_Text = "25060"
-        Server_IP_Text = "192.168.1.1"
+        Server_IP_Text = My.Settings.HomeGatewayIP
         Server_Port_Text = "5060"
         Get_Data_Disp_Time.Text = "5"
 

@@ -2,7 +2,7 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' Stacked-style call popup. Every Popup call opens a window of its own at the bottom-right of the
-''' working area, above those of its windows still showing, and closes it after the display time.
+''' working area, above any of its windows still showing, and closes it after the display time.
 ''' The window lives on the calling thread, whose message loop drives its timer.
 ''' </summary>
 Public Class PopupNotifier
@@ -28,7 +28,7 @@ Public Class PopupNotifier
     Public Property TimeFont As Font = SystemFonts.DefaultFont
     Public Property Image As Image
 
-    Private ReadOnly Windows As New List(Of PopupWindow)
+    Private Shared ReadOnly Windows As New List(Of PopupWindow)
 
     ''' <summary>
     ''' displayTime is in seconds. image may be Nothing, then Image is shown.
@@ -46,7 +46,7 @@ Public Class PopupNotifier
         win.Open()
     End Sub
 
-    Private Sub Closed(ByVal win As PopupWindow)
+    Private Shared Sub Closed(ByVal win As PopupWindow)
         SyncLock Windows
             Windows.Remove(win)
         End SyncLock

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("192.168.1.1")>  _
+        Public ReadOnly Property HomeGatewayIP() As String
+            Get
+                Return CType(Me("HomeGatewayIP"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

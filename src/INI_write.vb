@@ -38,7 +38,7 @@ Module INI_write
             FrmMain.List_cmd.Visible = False
         End If
 
-        FrmMain.ShowDialog()
+        Application.Run(FrmMain)
     End Sub
 
     Public Function GetPassword() As String

@@ -22,7 +22,7 @@ Public Class BalloonHelp
         StartPosition = FormStartPosition.Manual
         BackColor = SystemColors.Info
         Font = New Font("MS P ゴシック", 9)
-        Size = New Size(300, 90 + TailSize)
+        Size = New Size(340, 100 + TailSize)
     End Sub
 
     Protected Overrides ReadOnly Property ShowWithoutActivation As Boolean

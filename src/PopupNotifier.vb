@@ -46,7 +46,7 @@ Public Class PopupNotifier
         win.Open()
     End Sub
 
-    Private Shared Sub Closed(ByVal win As PopupWindow)
+    Private Shared Sub WindowClosed(ByVal win As PopupWindow)
         SyncLock Windows
             Windows.Remove(win)
         End SyncLock
@@ -111,7 +111,7 @@ Public Class PopupNotifier
                     Animate(1.0 - part)
                     If part >= 1.0 Then
                         AnimTimer.Stop()
-                        Notifier.Closed(Me)
+                        PopupNotifier.WindowClosed(Me)
                         Close()
                     End If
             End Select

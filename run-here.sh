@@ -1,0 +1,20 @@
+#!/bin/bash
+# Starts the agent on this machine beside the home gateway stand-in, on loopback only, with the
+# sound stand-in, under Xvfb and a small window manager when there is no display. The gateway's
+# console takes the commands "invite NUMBER", "cancel", "bye" and "ack". Arguments go to the agent.
+set -e
+cd "$(dirname "$0")"
+dotnet build -c Release -v q -nologo src/TinyCTIAgent.vbproj
+dotnet build -c Release -v q -nologo stubs/Gateway/Gateway.vbproj
+mkdir -p run
+cp -r src/bin/Release/net48/. run/
+sed -i 's#<value>192.168.1.1</value>#<value>127.0.0.1</value>#' run/Tiny_CTI_Agent.exe.config
+if [ -z "$DISPLAY" ]; then
+    export DISPLAY=:99
+    Xvfb :99 -screen 0 1280x800x24 & sleep 1
+    jwm & sleep 1
+fi
+export MONO_IOMAP=all ALSA_CONFIG_PATH="$PWD/stubs/asound.conf"
+exec unshare -n sh -c 'ip link set lo up
+(sleep 2; cd run && mono Tiny_CTI_Agent.exe "$@") &
+exec mono stubs/Gateway/bin/Release/net48/Gateway.exe' sh "$@"

@@ -9,6 +9,10 @@ dotnet build -c Release -v q -nologo stubs/Gateway/Gateway.vbproj
 mkdir -p run
 cp -r src/bin/Release/net48/. run/
 sed -i 's#<value>192.168.1.1</value>#<value>127.0.0.1</value>#' run/Tiny_CTI_Agent.exe.config
+# Mono names a process after its runtime's file, so the runtime runs here under the program's
+# name: the double-start guard and the stop find the program's processes by that name.
+runtime=$(readlink -f "$(command -v mono)")
+ln -f "$runtime" run/Tiny_CTI_Agent 2>/dev/null || cp "$runtime" run/Tiny_CTI_Agent
 if [ -z "$DISPLAY" ]; then
     export DISPLAY=:99
     Xvfb :99 -screen 0 1280x800x24 & sleep 1
@@ -16,5 +20,5 @@ if [ -z "$DISPLAY" ]; then
 fi
 export MONO_IOMAP=all ALSA_CONFIG_PATH="$PWD/stubs/asound.conf"
 exec unshare -n sh -c 'ip link set lo up
-(sleep 2; cd run && mono Tiny_CTI_Agent.exe "$@") &
+(sleep 2; cd run && exec ./Tiny_CTI_Agent Tiny_CTI_Agent.exe "$@") &
 exec mono stubs/Gateway/bin/Release/net48/Gateway.exe' sh "$@"

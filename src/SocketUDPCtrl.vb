@@ -50,6 +50,10 @@ Public Class SocketUDPCtrl
         Dim remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
         Do
             Try
+                ' Polls instead of blocking in ReceiveFrom: a thread blocked there delays the
+                ' process's end by a second under Mono, long enough for a restarted copy to see
+                ' this one still running.
+                If Not Sock.Poll(100000, SelectMode.SelectRead) Then Continue Do
                 Dim n As Integer = Sock.ReceiveFrom(buffer, remote)
                 Dim recv_data(n - 1) As Byte
                 Array.Copy(buffer, recv_data, n)

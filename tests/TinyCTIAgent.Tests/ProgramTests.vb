@@ -1,0 +1,145 @@
+''' <summary>
+''' The program run as its own process, as a user runs it, for the jobs that end the process.
+''' </summary>
+<Collection("Program")>
+Public Class ProgramTests
+    Private Const MainTitle As String = "超簡単ＣＴＩエージェント"
+    Private Const DialogTitle As String = "管理者パスワード"
+
+    Private Shared Function WaitForWindow(ByVal title As String) As Rectangle
+        Assert.True(WaitUntil(Function() FindWindow(title) <> "", 30), "no window " & title)
+        Thread.Sleep(500)
+        Return WindowBounds(FindWindow(title))
+    End Function
+
+    <Fact>
+    Public Sub SavedSettings_AreReadAndWrittenBack_AndOptionsAreSavedOnStop()
+        Dim shown As String = IniText("My_No", "201", "My_Port", "25180", "Server_IP", "127.0.0.1", "Server_Port", "5060",
+                                      "SIP_UserID", "user201", "SIP_Password", "pass201", "Get_Data_Disp_Time", "7",
+                                      "Debug_SW", "1", "Sound_SW", "0", "PopupWin_SW", "1")
+        Using agent As New AgentProcess(shown.Replace("Prompt=", "Prompt = "))
+            agent.Start()
+            WaitForWindow(DialogTitle)
+            Keys(DialogTitle, "", "Escape")
+            Dim main As Rectangle = WaitForWindow(MainTitle)
+            Assert.True(WaitUntil(Function() agent.Text("CTIAgent.ini").Replace(vbCr, "") = shown.Replace(vbCr, "")), agent.Text("CTIAgent.ini"))
+
+            Click(main.X + 219, main.Y + 83)            ' 着信音の出力: 有り
+            Click(main.Right - 20, main.Y + 12)         ' the close icon
+            WaitForWindow("確認")
+            Keys("確認", "", "Return")
+            Assert.True(agent.Proc.WaitForExit(20000))
+            Assert.Equal(shown.Replace("[Sound_SW]" & vbCrLf & "Prompt=0", "[Sound_SW]" & vbCrLf & "Prompt=1").Replace(vbCr, ""),
+                         agent.Text("CTIAgent.ini").Replace(vbCr, ""))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Start_AsksForThePasswordOnce_AndRefusesASecondCopy()
+        Using first As New AgentProcess(Settings("25190")), second As New AgentProcess(Settings("25191"))
+            first.Start()
+            WaitForWindow(DialogTitle)
+            Keys(DialogTitle, PasswordKey, "Return")
+            WaitForWindow(MainTitle)
+            Assert.Contains("Prompt=" & PasswordKey, first.Text("CTI_Agent.ini"))
+
+            Dim settings As String = second.Text("CTIAgent.ini")
+            Dim copy As Process = second.Start()
+            WaitForWindow("OK")                             ' the refusal's message box, which has no title
+            Keys("", "", "Return")
+            Assert.True(copy.WaitForExit(20000), "the second copy did not end")
+            Assert.Equal(settings, second.Text("CTIAgent.ini"))
+            Assert.False(first.Proc.HasExited)
+
+            first.Proc.Kill()
+            first.Proc.WaitForExit()
+            first.Start()
+            WaitForWindow(MainTitle)
+            Assert.Equal("", FindWindow(DialogTitle))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FirstRun_TakesAnExtensionFromTheGateway_OrEndsWithItsMessage()
+        Using gateway As New GatewayProcess(), agent As New AgentProcess()
+            agent.Start()
+            WaitForWindow(DialogTitle)
+            Keys(DialogTitle, "", "Escape")
+            WaitForWindow(MainTitle)
+            Assert.True(gateway.WaitFor("<-- POST /cas_tel_conf/"))
+            Dim expected As String = IniText("My_No", "201", "My_Port", "25060", "Server_IP", "127.0.0.1", "Server_Port", "5060",
+                                             "SIP_UserID", "user201", "SIP_Password", "pass201", "Get_Data_Disp_Time", "5",
+                                             "Debug_SW", "0", "Sound_SW", "1", "PopupWin_SW", "0")
+            Assert.True(WaitUntil(Function() agent.Text("CTIAgent.ini").Replace(vbCr, "") = expected.Replace(vbCr, "")), agent.Text("CTIAgent.ini"))
+        End Using
+
+        Using agent As New AgentProcess()
+            agent.Start()
+            WaitForWindow(DialogTitle)
+            Keys(DialogTitle, "", "Escape")
+            WaitForWindow("CTI_Agentシステム")
+            Keys("CTI_Agentシステム", "", "Return")
+            Assert.True(agent.Proc.WaitForExit(20000))
+            Assert.Equal("", agent.Text("CTIAgent.ini"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartReceiving_WithWrongCredentials_GivesTheInputError()
+        Using gateway As New GatewayProcess(), agent As New AgentProcess(Settings("25195", "wrong"))
+            agent.Start("Continue")
+            WaitForWindow("CTI_Agent:ログインエラー")
+            Assert.Contains("内線番号／SIP UserID／SIP Passwordの関係に入力ミスあり", agent.Text("LogFile.txt"))
+            Assert.DoesNotContain("registered", gateway.Output)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Restart_WithContinue_KeepsTheLogAndRegistersByItself()
+        Using gateway As New GatewayProcess(), agent As New AgentProcess(Settings("25200"))
+            File.WriteAllText(Path.Combine(agent.Dir, "LogFile.txt"), "before the restart" & vbCrLf)
+            agent.Start("Continue")
+            Assert.True(gateway.WaitFor("201 registered at 127.0.0.1:25200"))
+            Assert.True(WaitUntil(Function() agent.Text("LogFile.txt").Contains("UDP_Socket_Waiting Enter")))
+            Assert.StartsWith("before the restart", agent.Text("LogFile.txt"))
+            Assert.Equal("", FindWindow(DialogTitle))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Minimizing_HidesTheWindowBehindTheTrayIcon_AndTheIconBringsItBack()
+        Using agent As New AgentProcess(Settings("25210"))
+            agent.Start()
+            WaitForWindow(DialogTitle)
+            Keys(DialogTitle, "", "Escape")
+            Dim main As Rectangle = WaitForWindow(MainTitle)
+            Click(main.X + 100, main.Y + 12)            ' the title bar
+            Click(main.Right - 39, main.Y + 12)         ' the minimize icon
+            Assert.True(WaitUntil(Function() FindWindow(MainTitle) = ""))
+            Dim icon As Point = Point.Empty
+            Assert.True(WaitUntil(Function()
+                                      icon = TrayIcon()
+                                      Return icon <> Point.Empty
+                                  End Function), "no tray icon")
+            Click(icon.X, icon.Y)
+            Assert.True(WaitUntil(Function() FindWindow(MainTitle) <> ""))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Where the program's tray icon (a plain steel-blue placeholder) shows in the panel at the
+    ''' bottom of the screen, or Point.Empty.
+    ''' </summary>
+    Private Shared Function TrayIcon() As Point
+        Dim shot As String = Path.Combine(Path.GetTempPath(), "screen.png")
+        Process.Start("import", "-window root " & shot).WaitForExit()
+        Using screen As New Bitmap(shot)
+            For y As Integer = screen.Height - 30 To screen.Height - 1
+                For x As Integer = 0 To screen.Width - 1
+                    If screen.GetPixel(x, y).ToArgb() = Color.SteelBlue.ToArgb() Then Return New Point(x + 4, y + 4)
+                Next
+            Next
+        End Using
+        Return Point.Empty
+    End Function
+End Class

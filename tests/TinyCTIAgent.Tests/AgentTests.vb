@@ -19,7 +19,11 @@ Public Class AgentFixture
                End Sub)
     End Sub
 
+    ''' <summary>
+    ''' The window is hidden, so that the program's own windows are the only ones of that title.
+    ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        Ui.Run(Sub() Main.Hide())
         Gateway.Dispose()
     End Sub
 End Class
@@ -140,11 +144,12 @@ Public Class AgentTests
             Ring("invite 0312345678", "<-- SIP/2.0 100 Trying")
             Assert.True(WaitUntil(Function() Log().Contains(":通知番号(From)：0312345678【山田太郎】")))
             Assert.True(WaitUntil(Function() Popups().Length > shown))
+            Dim ended As Integer = Log().Split({":通話終了:"}, StringSplitOptions.None).Length
             Ring("cancel", "<-- SIP/2.0 200 OK")
             Ring("invite 09012345678", "<-- SIP/2.0 100 Trying")
             Assert.True(WaitUntil(Function() Log().Contains(":通知番号(From)：09012345678【発信者 不明】")))
             Ring("bye", "<-- SIP/2.0 200 OK")
-            Assert.True(WaitUntil(Function() From_NO = "09012345678" AndAlso Not Log().EndsWith("【発信者 不明】" & vbLf)))
+            Assert.True(WaitUntil(Function() Log().Split({":通話終了:"}, StringSplitOptions.None).Length = ended + 2))
         Finally
             waiting.Abort()
         End Try

@@ -25,7 +25,7 @@ Public Class RuleTests
         ' response = MD5(HA1 & ":abc123:00000001:0a4f1130:auth:" & HA2).
         Dim response As String = Ui.Get(Function()
                                              Dim user As String = CTI_SIP_UserID, password As String = CTI_SIP_Password, server As String = CTI_Server_IP
-                                             Dim field As FieldInfo = GetType(FrmMain).Assembly.GetType("Tiny_CTI_Agent.Cti_Module").GetField("REGI_Recv_Data", BindingFlags.NonPublic Or BindingFlags.Static)
+                                             Dim field As FieldInfo = GetType(Cti_Module).GetField("REGI_Recv_Data", BindingFlags.NonPublic Or BindingFlags.Static)
                                              CTI_SIP_UserID = "user201"
                                              CTI_SIP_Password = "pass201"
                                              CTI_Server_IP = "127.0.0.1"

@@ -80,6 +80,7 @@ Public Class TaskBarNotifier
             Phase = 1
             MyBase.Show()
         Else
+            Top = Screen.PrimaryScreen.WorkingArea.Bottom - Height
             Phase = 2
         End If
         PhaseStart = DateTime.Now

@@ -17,7 +17,6 @@ Public Class SocketUDPCtrl
     Public Event [Error](ByVal sender As Object, ByVal err_msg As String)
 
     Private Sock As Socket
-    Private RecvThread As Thread
 
     Public Sub Open()
         Try
@@ -30,8 +29,8 @@ Public Class SocketUDPCtrl
     Public Sub Bind()
         Try
             Sock.Bind(New IPEndPoint(IPAddress.Parse(BindIP), LocalPort))
-            RecvThread = New Thread(AddressOf ReceiveLoop) With {.IsBackground = True, .Name = "SocketUDPCtrl"}
-            RecvThread.Start()
+            Dim receiver As New Thread(AddressOf ReceiveLoop) With {.IsBackground = True, .Name = "SocketUDPCtrl"}
+            receiver.Start()
         Catch ex As Exception
             RaiseEvent [Error](Me, ex.Message)
         End Try

@@ -74,13 +74,13 @@ Public Class TaskBarNotifier
         ShowTime = timeToShow
         StayTime = timeToStay
         HideTime = timeToHide
+        Dim area As Rectangle = Screen.PrimaryScreen.WorkingArea
         If Phase = 0 Then
-            Dim area As Rectangle = Screen.PrimaryScreen.WorkingArea
             Location = New Point(area.Right - Width, area.Bottom)
             Phase = 1
             MyBase.Show()
         Else
-            Top = Screen.PrimaryScreen.WorkingArea.Bottom - Height
+            Top = area.Bottom - Height
             Phase = 2
         End If
         PhaseStart = DateTime.Now
@@ -106,7 +106,6 @@ Public Class TaskBarNotifier
                     Phase = 3
                     PhaseStart = DateTime.Now
                 End If
-                Invalidate()
             Case 3
                 Dim part As Double = Math.Min(1.0, elapsed / Math.Max(1, HideTime))
                 Top = area.Bottom - Height + CInt(Height * part)
@@ -116,6 +115,17 @@ Public Class TaskBarNotifier
                     Hide()
                 End If
         End Select
+    End Sub
+
+    ' The focus rectangle follows the mouse.
+    Protected Overrides Sub OnMouseEnter(ByVal e As EventArgs)
+        MyBase.OnMouseEnter(e)
+        Invalidate()
+    End Sub
+
+    Protected Overrides Sub OnMouseLeave(ByVal e As EventArgs)
+        MyBase.OnMouseLeave(e)
+        Invalidate()
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)

@@ -50,11 +50,6 @@ Public Class AgentTests
         End Using
     End Function
 
-    Private Function Count(ByVal text As String) As Integer
-        Dim output As String = Gateway.Output
-        Return (output.Length - output.Replace(text, "").Length) \ text.Length
-    End Function
-
     Private Shared Function Popups() As Form()
         Return Ui.Get(Function() Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "PopupWindow" AndAlso f.Visible).ToArray())
     End Function
@@ -63,7 +58,7 @@ Public Class AgentTests
     ''' Registers and starts the receive loop on a thread of its own, as Start_Phase does.
     ''' </summary>
     Private Function StartReceiving() As Thread
-        Dim registered As Integer = Count("201 registered")
+        Dim registered As Integer = Gateway.Count("201 registered")
         Ui.Run(AddressOf UDP_Socket_Init)
         Assert.True(Gateway.WaitFor("201 registered", registered + 1))
         Dim waiting As New Thread(AddressOf UDP_Socket_Waiting) With {.IsBackground = True}
@@ -73,7 +68,7 @@ Public Class AgentTests
     End Function
 
     Private Sub Ring(ByVal command As String, ByVal answer As String)
-        Dim before As Integer = Count(answer)
+        Dim before As Integer = Gateway.Count(answer)
         Gateway.Send(command)
         Assert.True(Gateway.WaitFor(answer, before + 1), command & " got no " & answer)
     End Sub
@@ -161,7 +156,7 @@ Public Class AgentTests
         Try
             Ring("invite 0312345678", "<-- SIP/2.0 100 Trying")
             Assert.True(WaitUntil(Function() Log().Contains(":通知番号(From)：0312345678【山田太郎】")))
-            Dim busy As Integer = Count("<-- SIP/2.0 486 Busy Here")
+            Dim busy As Integer = Gateway.Count("<-- SIP/2.0 486 Busy Here")
             Ring("invite 0120123456", "<-- SIP/2.0 100 Trying")
             Assert.True(Gateway.WaitFor("<-- SIP/2.0 486 Busy Here", busy + 1))
             Dim shown As Integer = Popups().Length

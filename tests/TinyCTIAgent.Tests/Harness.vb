@@ -110,7 +110,15 @@ Public Class GatewayProcess
     ''' Waits until text has appeared at least count times in what the gateway printed.
     ''' </summary>
     Public Function WaitFor(ByVal text As String, Optional ByVal count As Integer = 1, Optional ByVal seconds As Integer = 20) As Boolean
-        Return WaitUntil(Function() (Output.Length - Output.Replace(text, "").Length) \ text.Length >= count, seconds)
+        Return WaitUntil(Function() Me.Count(text) >= count, seconds)
+    End Function
+
+    ''' <summary>
+    ''' How many times text stands in what the gateway printed.
+    ''' </summary>
+    Public Function Count(ByVal text As String) As Integer
+        Dim printed As String = Output
+        Return (printed.Length - printed.Replace(text, "").Length) \ text.Length
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

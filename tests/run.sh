@@ -3,7 +3,7 @@
 # namespace), under Xvfb with the jwm window manager, with the sound device's stand-in.
 set -euo pipefail
 cd "$(dirname "$0")/.."
-packages="mono-runtime libmono-system-windows-forms4.0-cil libmono-i18n-cjk4.0-cil mono-devel xvfb jwm fonts-ipafont-gothic xdotool iproute2"
+packages="mono-runtime libmono-system-windows-forms4.0-cil libmono-i18n-cjk4.0-cil mono-devel xvfb jwm fonts-ipafont-gothic xdotool iproute2 imagemagick faketime"
 missing=$(for p in $packages; do dpkg -s "$p" >/dev/null 2>&1 || echo "$p"; done)
 if [ -n "$missing" ]; then
     apt-get update -qq

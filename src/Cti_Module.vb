@@ -208,6 +208,7 @@ Module Cti_Module
                        "内線番号／SIP UserID／SIP Passwordを再度チェックして下さい。",
                        MsgBoxStyle.Critical, _
                        "CTI_Agent:ログインエラー")
+                FrmMain.NotifyIcon1.Visible = False
                 End
             Else
                 Console.WriteLine("＊＊＊＊＊　＜＜想定外の受信データです。このデータの処理ロジックを追加すべし！！！！！＞＞　＊＊＊＊＊")

@@ -91,6 +91,8 @@ Public Class ProgramTests
             WaitForWindow("CTI_Agent:ログインエラー")
             Assert.Contains("内線番号／SIP UserID／SIP Passwordの関係に入力ミスあり", agent.Text("LogFile.txt"))
             Assert.DoesNotContain("registered", gateway.Output)
+            Keys("CTI_Agent:ログインエラー", "", "Return")
+            Assert.True(agent.Proc.WaitForExit(20000), "the program did not end")
         End Using
     End Sub
 

@@ -19,6 +19,8 @@ if [ -z "$DISPLAY" ]; then
     jwm & sleep 1
 fi
 export MONO_IOMAP=all ALSA_CONFIG_PATH="$PWD/stubs/asound.conf"
+# The agent's shell waits for it, so an ended copy is reaped: the double-start guard would count
+# its zombie and refuse the copy that the hourly restart starts.
 exec unshare -n sh -c 'ip link set lo up
-(sleep 2; cd run && exec ./Tiny_CTI_Agent Tiny_CTI_Agent.exe "$@") &
+(sleep 2; cd run && ./Tiny_CTI_Agent Tiny_CTI_Agent.exe "$@"; true) &
 exec mono stubs/Gateway/bin/Release/net48/Gateway.exe' sh "$@"

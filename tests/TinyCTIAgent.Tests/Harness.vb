@@ -149,9 +149,10 @@ Public Class AgentProcess
 
     ''' <summary>
     ''' Runs the program as run-here.sh does: through Mono's runtime under the name Tiny_CTI_Agent,
-    ''' the process name that the double-start guard and the stop look for.
+    ''' the process name that the double-start guard and the stop look for. A clock speed above 1
+    ''' runs its clock, and that of every copy it starts, that many times faster (libfaketime).
     ''' </summary>
-    Public Function Start(Optional ByVal args As String = "") As Process
+    Public Function Start(Optional ByVal args As String = "", Optional ByVal clockSpeed As Integer = 1) As Process
         If Not File.Exists(Path.Combine(Dir, "Tiny_CTI_Agent")) Then
             Dim link As New ProcessStartInfo("sh", "-c ""m=$(readlink -f $(command -v mono)); ln -f $m Tiny_CTI_Agent 2>/dev/null || cp $m Tiny_CTI_Agent""") With {
                 .UseShellExecute = False, .WorkingDirectory = Dir}
@@ -159,6 +160,10 @@ Public Class AgentProcess
         End If
         Dim info As New ProcessStartInfo(Path.Combine(Dir, "Tiny_CTI_Agent"), "Tiny_CTI_Agent.exe " & args) With {.UseShellExecute = False, .WorkingDirectory = Dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
+        If clockSpeed > 1 Then
+            info.EnvironmentVariables("LD_PRELOAD") = Directory.GetDirectories("/usr/lib").Select(Function(d) d & "/faketime/libfaketime.so.1").First(AddressOf File.Exists)
+            info.EnvironmentVariables("FAKETIME") = "+0 x" & clockSpeed
+        End If
         Proc = Process.Start(info)
         Return Proc
     End Function

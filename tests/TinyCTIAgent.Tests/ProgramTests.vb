@@ -97,14 +97,22 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub Restart_WithContinue_KeepsTheLogAndRegistersByItself()
+    Public Sub AfterAnHour_TheProgramDeregisters_SavesTheOptions_AndANewCopyReceives()
         Using gateway As New GatewayProcess(), agent As New AgentProcess(Settings("25200"))
-            File.WriteAllText(Path.Combine(agent.Dir, "LogFile.txt"), "before the restart" & vbCrLf)
-            agent.Start("Continue")
+            agent.Start("", 120)                        ' an hour passes in 30 seconds
+            WaitForWindow(DialogTitle)
+            Keys(DialogTitle, "", "Escape")
+            Dim main As Rectangle = WaitForWindow(MainTitle)
+            Click(main.X + 219, main.Y + 83)            ' 着信音の出力: 有り
+            Click(main.X + 80, main.Y + 219)            ' 受信開始
             Assert.True(gateway.WaitFor("201 registered at 127.0.0.1:25200"))
-            Assert.True(WaitUntil(Function() agent.Text("LogFile.txt").Contains("UDP_Socket_Waiting Enter")))
-            Assert.StartsWith("before the restart", agent.Text("LogFile.txt"))
-            Assert.Equal("", FindWindow(DialogTitle))
+            Assert.True(gateway.WaitFor("201 unregistered", 1, 60))
+            Assert.True(agent.Proc.WaitForExit(20000))
+            Assert.True(gateway.WaitFor("201 registered at 127.0.0.1:25200", 2))
+            Dim copy As Process = Assert.Single(Process.GetProcessesByName("Tiny_CTI_Agent"))
+            Assert.EndsWith("Continue" & vbNullChar, File.ReadAllText("/proc/" & copy.Id & "/cmdline"))
+            Assert.Contains("[Sound_SW]" & vbLf & "Prompt=1", agent.Text("CTIAgent.ini").Replace(vbCr, ""))
+            Assert.True(WaitUntil(Function() agent.Text("LogFile.txt").Split({"UDP_Socket_Waiting Enter"}, StringSplitOptions.None).Length = 3))
         End Using
     End Sub
 

@@ -178,6 +178,9 @@ Public Class AgentProcess
             p.Kill()
             p.WaitForExit()
         Next
+        ' A copy that the program started is not this process's child: it stays a zombie until
+        ' init reaps it, and the next start's double-start guard would count it.
+        WaitUntil(Function() Process.GetProcessesByName("Tiny_CTI_Agent").Length = 0)
         Directory.Delete(Dir, True)
     End Sub
 End Class

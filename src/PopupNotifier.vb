@@ -112,7 +112,7 @@ Public Class PopupNotifier
                     If part >= 1.0 Then
                         AnimTimer.Stop()
                         PopupNotifier.WindowClosed(Me)
-                        Close()
+                        Dispose()          ' Close would be refused under Mono while a modal window is active
                     End If
             End Select
         End Sub

@@ -22,7 +22,11 @@ Public Class BalloonHelp
         StartPosition = FormStartPosition.Manual
         BackColor = SystemColors.Info
         Font = New Font("MS P ゴシック", 9)
-        Size = New Size(340, 100 + TailSize)
+        ' Sized to the whole help text, with room for the margin, the outline and the tail.
+        Using g As Graphics = CreateGraphics()
+            Dim needed As Size = Drawing.Size.Ceiling(g.MeasureString(HelpText, Font))
+            Size = New Size(needed.Width + 14, needed.Height + 14 + TailSize)
+        End Using
     End Sub
 
     Protected Overrides ReadOnly Property ShowWithoutActivation As Boolean

@@ -6,7 +6,9 @@ Public Class FrmSimu
     Dim Thread_Simulate As Thread               'スレッド
     Private Sub Start_Btn_Click(sender As Object, e As EventArgs) Handles Start_Btn.Click
         If FROMNO.Text = "" Then
+            Me.TopMost = False    ' so that the message box shows above this window under Mono too
             MsgBox("発信者の電話番号が入力されてません。")
+            Me.TopMost = True
             Exit Sub
         End If
 

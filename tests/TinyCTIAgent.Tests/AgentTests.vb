@@ -211,9 +211,29 @@ Public Class AgentTests
 
     <Fact>
     Public Sub Simulation_ShowsTheTypedNumberInTheChosenStyle_AndCarriesTheSettingsOver()
-        Dim simu As FrmSimu = Ui.Get(Function() New FrmSimu())
+        Dim shown As Integer = Popups().Length
+        Ui.Post(Sub() Main.CTI_Simulation.PerformClick())
+        Assert.True(WaitUntil(Function() Ui.Get(Function() Application.OpenForms.OfType(Of FrmSimu)().Any(Function(f) f.Visible))))
+        Dim simu As FrmSimu = Ui.Get(Function() Application.OpenForms.OfType(Of FrmSimu)().Single())
+        Dim button As Rectangle = Ui.Get(Function() simu.Start_Btn.RectangleToScreen(simu.Start_Btn.ClientRectangle))
+        Click(button.X + 20, button.Y + 10)                 ' no number: its message, above the simulation window
+        Dim box As Form = Nothing
+        Assert.True(WaitUntil(Function()
+                                  box = Ui.Get(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm"))
+                                  Return box IsNot Nothing
+                              End Function), "no message")
+        Thread.Sleep(500)
+        Dim area As Rectangle = Ui.Get(Function() box.RectangleToScreen(box.ClientRectangle))
+        Using screen As Bitmap = Screenshot()
+            Assert.Equal(box.BackColor.ToArgb(), screen.GetPixel(area.X + 5, area.Bottom - 5).ToArgb())
+        End Using
+        Keys("Tiny_CTI_Agent", "", "Return")
+        Assert.True(WaitUntil(Function() FindWindow("Tiny_CTI_Agent") = ""))
+        Thread.Sleep(500)
+        Assert.False(Ui.Get(Function() TaskbarNotifier1.Visible))
+        Assert.Equal(shown, Popups().Length)
+
         Ui.Run(Sub()
-                   simu.Show()
                    simu.Get_Data_DispTime.Text = "2"
                    simu.PopupWin_1.PerformClick()
                    simu.FROMNO.Text = "0312345678"
@@ -230,7 +250,6 @@ Public Class AgentTests
                    simu.Activate()
                End Sub)
         Assert.True(WaitUntil(Function() Ui.Get(Function() Form.ActiveForm Is simu)))
-        Dim shown As Integer = Popups().Length
         For Each number As String In {"0120123456", "09012345678"}
             Ui.Run(Sub()
                        simu.FROMNO.Text = number

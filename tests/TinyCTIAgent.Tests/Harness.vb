@@ -218,6 +218,14 @@ Public Module Desktop
         Return New Rectangle(values("X"), values("Y"), values("WIDTH"), values("HEIGHT"))
     End Function
 
+    Public Function Screenshot() As Bitmap
+        Dim shot As String = Path.Combine(Path.GetTempPath(), "screen.png")
+        Process.Start("import", "-window root " & shot).WaitForExit()
+        Using file As New Bitmap(shot)
+            Return New Bitmap(file)
+        End Using
+    End Function
+
     Public Sub Click(ByVal x As Integer, ByVal y As Integer)
         Xdotool("mousemove " & x & " " & y & " click 1")
         Thread.Sleep(300)

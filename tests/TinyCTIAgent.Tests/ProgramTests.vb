@@ -141,9 +141,7 @@ Public Class ProgramTests
     ''' bottom of the screen, or Point.Empty.
     ''' </summary>
     Private Shared Function TrayIcon() As Point
-        Dim shot As String = Path.Combine(Path.GetTempPath(), "screen.png")
-        Process.Start("import", "-window root " & shot).WaitForExit()
-        Using screen As New Bitmap(shot)
+        Using screen As Bitmap = Screenshot()
             For y As Integer = screen.Height - 30 To screen.Height - 1
                 For x As Integer = 0 To screen.Width - 1
                     If screen.GetPixel(x, y).ToArgb() = Color.SteelBlue.ToArgb() Then Return New Point(x + 4, y + 4)

@@ -19,8 +19,9 @@ if [ -z "$DISPLAY" ]; then
     jwm & sleep 1
 fi
 export MONO_IOMAP=all ALSA_CONFIG_PATH="$PWD/stubs/asound.conf"
-# The agent's shell waits for it, so an ended copy is reaped: the double-start guard would count
-# its zombie and refuse the copy that the hourly restart starts.
-exec unshare -n sh -c 'ip link set lo up
-(sleep 2; cd run && ./Tiny_CTI_Agent Tiny_CTI_Agent.exe "$@"; true) &
-exec mono stubs/Gateway/bin/Release/net48/Gateway.exe' sh "$@"
+# The double-start guard counts an ended copy that is not yet reaped, and would refuse the copy
+# that the hourly restart starts. So the shell runs as init of a process namespace of its own, and
+# reaps every ended copy at once while it waits for the gateway.
+exec unshare -n -p -f --mount-proc sh -c 'ip link set lo up
+(sleep 2; cd run && exec ./Tiny_CTI_Agent Tiny_CTI_Agent.exe "$@") &
+mono stubs/Gateway/bin/Release/net48/Gateway.exe; true' sh "$@"

@@ -4,6 +4,7 @@
 ''' </summary>
 Public Class frmDialogs
     Private Sub frmDialogs_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        ' 1 until the right password is typed, however the dialog is closed.
         Run_SW = 1
     End Sub
 
@@ -11,14 +12,11 @@ Public Class frmDialogs
         If Password_Text.Text = PasswordKey Then
             WriteIni("Passwd", "Prompt", Password_Text.Text, IniFile_Path)
             Run_SW = 0
-        Else
-            Run_SW = 1
         End If
         Me.Close()
     End Sub
 
     Private Sub Cancel_Btn_Click(sender As Object, e As EventArgs) Handles Cancel_Btn.Click
-        Run_SW = 1
         Me.Close()
     End Sub
 End Class

@@ -126,28 +126,31 @@ Public Class ProgramTests
             Click(main.X + 100, main.Y + 12)            ' the title bar
             Click(main.Right - 39, main.Y + 12)         ' the minimize icon
             Assert.True(WaitUntil(Function() FindWindow(MainTitle) = ""))
-            Dim icon As Point = Point.Empty
+            ' Mono's balloon tip covers the icon for about ten seconds, and a click on it only
+            ' closes it, so the icon is clicked until the window is back.
             Assert.True(WaitUntil(Function()
-                                      icon = TrayIcon()
-                                      Return icon <> Point.Empty
-                                  End Function), "no tray icon")
-            Click(icon.X, icon.Y)
-            Assert.True(WaitUntil(Function() FindWindow(MainTitle) <> ""))
+                                      Dim icon As Point = TrayIcon()
+                                      If icon = Point.Empty Then Return False
+                                      Click(icon.X, icon.Y)
+                                      Return WaitUntil(Function() FindWindow(MainTitle) <> "", 3)
+                                  End Function, 40), "the tray icon did not bring the window back")
         End Using
     End Sub
 
     ''' <summary>
-    ''' Where the program's tray icon (a plain steel-blue placeholder) shows in the panel at the
-    ''' bottom of the screen, or Point.Empty.
+    ''' The centre of the icon docked in the panel at the bottom of the screen, or Point.Empty.
+    ''' Its window is looked up rather than its pixels: a closed popup or balloon can leave its
+    ''' picture over the icon until the icon is painted again.
     ''' </summary>
     Private Shared Function TrayIcon() As Point
-        Using screen As Bitmap = Screenshot()
-            For y As Integer = screen.Height - 30 To screen.Height - 1
-                For x As Integer = 0 To screen.Width - 1
-                    If screen.GetPixel(x, y).ToArgb() = Color.SteelBlue.ToArgb() Then Return New Point(x + 4, y + 4)
-                Next
-            Next
-        End Using
+        Dim size() As String = Xdotool("getdisplaygeometry").Split(" "c)
+        Dim screen As New Rectangle(0, 0, CInt(size(0)), CInt(size(1)))
+        For Each id As String In Xdotool("search --onlyvisible --name ^$").Split(ChrW(10))
+            Dim icon As Rectangle = If(id = "", Rectangle.Empty, WindowBounds(id))
+            If icon.Width < 30 AndAlso icon.Bottom > screen.Bottom - 25 AndAlso screen.Contains(icon) Then
+                Return New Point(icon.X + icon.Width \ 2, icon.Y + icon.Height \ 2)
+            End If
+        Next
         Return Point.Empty
     End Function
 End Class

@@ -339,7 +339,7 @@ Module Cti_Module
                 Exit While
             End If
         End While
-        ' Same copying rules as INVITE_100Trying: stops at Call-ID, and CSeq is fixed at 1.
+        ' Same copying rules as INVITE_100Trying: stops at Call-ID, and CSeq is the INVITE's.
         While r2.Peek() > -1
             TextReadTmp2 = r2.ReadLine
             If Mid(TextReadTmp2, 1, 4) = "Via:" Then
@@ -348,7 +348,7 @@ Module Cti_Module
                 Message = Message & TextReadTmp2 & vbCrLf
             ElseIf Mid(TextReadTmp2, 1, 3) = "To:" Then
                 Message = Message & TextReadTmp2 & vbCrLf
-                Message = Message & "CSeq: 1 INVITE" & vbCrLf
+                Message = Message & CSeqGet(SaveREGI_Data3) & vbCrLf
             ElseIf Mid(TextReadTmp2, 1, 8) = "Call-ID:" Then
                 Message = Message & TextReadTmp2 & vbCrLf
                 Message = Message & "Server:CtiAgent/1.0.0" & vbCrLf
@@ -407,6 +407,13 @@ Module Cti_Module
                 If From_TelNo <> String.Empty Then
                     ' Must be set before the replies, which read it.
                     SaveREGI_Data3 = REGI_Recv_Data
+                    ' The waiting caller, parsed as below, is the one the ACK's popup shows.
+                    From_NO = "who"
+                    For Each TextReadTmp2 In SaveREGI_Data3.Split({vbCrLf}, StringSplitOptions.None)
+                        If Mid(TextReadTmp2, 1, 7) = "From: """ AndAlso TextReadTmp2.LastIndexOf("<sip") >= 0 Then
+                            From_NO = Mid(Mid(TextReadTmp2, 1, TextReadTmp2.LastIndexOf("<sip")), 7).Replace("""", "")
+                        End If
+                    Next
                     INVITE_100Trying()
 
                     Send_486Busy()
@@ -735,7 +742,7 @@ Module Cti_Module
                     AuthTextRead(3) = "opaque=" & """" & """" & ","
                 End If
 
-                ' Entries 4 to 7 are filled only when the challenge carries qop. Otherwise they
+                ' Entries 4 to 6 are filled only when the challenge carries qop. Otherwise they
                 ' stay Nothing, which adds nothing when the entries are joined.
                 For i = 0 To (WORD_REALM.Length - 1)
                     If WORD_REALM(i).Contains("qop") Then
@@ -743,10 +750,10 @@ Module Cti_Module
                         AuthTextRead(4) = Trim(WORD_REALM(i).Replace("""", "")) & ","
                         AuthTextRead(5) = "nc=00000001,"
                         AuthTextRead(6) = "cnonce=" & """" & CNonce & """" & ","
-                        AuthTextRead(7) = "uri=" & """" & "sip:" & CTI_Server_IP & """" & ","
                         Exit For
                     End If
                 Next
+                AuthTextRead(7) = "uri=" & """" & "sip:" & CTI_Server_IP & """" & ","
                 AuthTextRead(8) = "response=" & """" & MessResponse & """" & ","
                 For i = 0 To (WORD_REALM.Length - 1)
                     If WORD_REALM(i).Contains("alg") Then
@@ -782,8 +789,8 @@ Module Cti_Module
     ''' Computes the digest response from the WWW-Authenticate line in REGI_Recv_Data. The nonce
     ''' count, cnonce, method and uri used here must equal the nc, cnonce and uri that
     ''' RE_SendRegister and RE_SendRegisterExit write into the Authorization header, because the
-    ''' server recomputes the hash from those header values. A missing realm, nonce or qop stays an
-    ''' empty string and is still hashed.
+    ''' server recomputes the hash from those header values. A missing realm or nonce stays an
+    ''' empty string and is still hashed; without qop, nc and cnonce stay out of the hash.
     ''' </summary>
     Public Sub SetResponse(ByRef MessResponse As String)
         Dim MessTmp As String
@@ -851,8 +858,9 @@ Module Cti_Module
         MessTmp = "REGISTER:" & MESS_Login
         MessHash2 = CalculateMD5Hash(MessTmp)
 
-        'Response =MD5(H1:nonce:nc:cnonce:qop:H2)
+        'Response =MD5(H1:nonce:nc:cnonce:qop:H2), without qop MD5(H1:nonce:H2)
         MessTmp = MessHash1 & ":" & MessNonce & ":" & MessNonceCount & ":" & Cnonce & ":" & MessQop & ":" & MessHash2
+        If MessQop = "" Then MessTmp = MessHash1 & ":" & MessNonce & ":" & MessHash2
         MessResponse = CalculateMD5Hash(MessTmp)
     End Sub
     ''' <summary>
@@ -890,6 +898,12 @@ Module Cti_Module
         Out_Rec = rr2.ReadLine
         rr2.Close()
     End Sub
+    ''' <summary>
+    ''' The CSeq line of a request, which each response to it repeats.
+    ''' </summary>
+    Private Function CSeqGet(ByVal In_Rec As String) As String
+        Return RegularExpressions.Regex.Match(In_Rec, "^CSeq:[^\r\n]*", RegularExpressions.RegexOptions.Multiline).Value
+    End Function
     ''' <summary>
     ''' Holds the datagram back while LogText_SW is 0, checking every 100 ms. Every send routine
     ''' sets LogText_SW to 0 before sending and back to 1 only after logging, so a reply is
@@ -1142,8 +1156,8 @@ Module Cti_Module
         Dim Send_Data As String
         Dim S_SendTo As Byte()
         ' Every outgoing message increments CSeqREGISTER, including responses whose own CSeq line
-        ' is fixed. The number used by the next REGISTER therefore also counts the responses sent
-        ' since.
+        ' is the request's. The number used by the next REGISTER therefore also counts the
+        ' responses sent since.
         CSeqREGISTER = CSeqREGISTER + 1
 
         Message = "SIP/2.0 100 Trying" & vbCrLf
@@ -1157,8 +1171,8 @@ Module Cti_Module
             End If
         End While
         ' Via, From, To and Call-ID are copied in the order they appear. Copying stops at Call-ID,
-        ' so any of these headers that come after it are left out. The CSeq number is fixed at 1
-        ' and is written right after To, not copied from the request.
+        ' so any of these headers that come after it are left out. The request's CSeq line is
+        ' written right after To.
         While r2.Peek() > -1
             TextReadTmp2 = r2.ReadLine
             If Mid(TextReadTmp2, 1, 4) = "Via:" Then
@@ -1167,7 +1181,7 @@ Module Cti_Module
                 Message = Message & TextReadTmp2 & vbCrLf
             ElseIf Mid(TextReadTmp2, 1, 3) = "To:" Then
                 Message = Message & TextReadTmp2 & vbCrLf
-                Message = Message & "CSeq: 1 INVITE" & vbCrLf
+                Message = Message & CSeqGet(SaveREGI_Data3) & vbCrLf
             ElseIf Mid(TextReadTmp2, 1, 8) = "Call-ID:" Then
                 Message = Message & TextReadTmp2 & vbCrLf
                 Message = Message & "Server:CtiAgent/1.0.0" & vbCrLf
@@ -1200,9 +1214,9 @@ Module Cti_Module
         CSeqREGISTER = CSeqREGISTER + 1
 
         Message = "SIP/2.0 200 OK" & vbCrLf
-        ' Echoes Via, From, To and Call-ID of the CANCEL held in SaveCANCEL, then appends the
-        ' fixed CSeq, Server and Content-Length lines. Unlike the INVITE replies, no leading
-        ' request line is skipped, and copying stops at Call-ID.
+        ' Echoes Via, From, To and Call-ID of the CANCEL held in SaveCANCEL, then appends its
+        ' CSeq line and the fixed Server and Content-Length lines. Unlike the INVITE replies, no
+        ' leading request line is skipped, and copying stops at Call-ID.
         Dim r2 As New StringReader(SaveCANCEL)
         While r2.Peek() > -1
             TextReadTmp2 = r2.ReadLine
@@ -1215,7 +1229,7 @@ Module Cti_Module
 
             ElseIf Mid(TextReadTmp2, 1, 8) = "Call-ID:" Then
                 Message = Message & TextReadTmp2 & vbCrLf
-                Message = Message & "CSeq: 1 CANCEL" & vbCrLf
+                Message = Message & CSeqGet(SaveCANCEL) & vbCrLf
                 Message = Message & "Server: CtiAgent/1.0.0" & vbCrLf
                 Message = Message & "Content-Length: 0" & vbCrLf
                 Exit While
@@ -1255,7 +1269,7 @@ Module Cti_Module
 
             ElseIf Mid(TextReadTmp2, 1, 8) = "Call-ID:" Then
                 Message = Message & TextReadTmp2 & vbCrLf
-                Message = Message & "CSeq: 1 BYE" & vbCrLf
+                Message = Message & CSeqGet(ByeCANCEL) & vbCrLf
                 Message = Message & "Server: CtiAgent/1.0.0" & vbCrLf
                 Message = Message & "Content-Length: 0" & vbCrLf
                 Exit While
@@ -1419,10 +1433,10 @@ Module Cti_Module
                         AuthTextRead(4) = Trim(WORD_REALM(i).Replace("""", "")) & ","
                         AuthTextRead(5) = "nc=00000001,"
                         AuthTextRead(6) = "cnonce=" & """" & CNonce & """" & ","
-                        AuthTextRead(7) = "uri=" & """" & "sip:" & CTI_Server_IP & """" & ","
                         Exit For
                     End If
                 Next
+                AuthTextRead(7) = "uri=" & """" & "sip:" & CTI_Server_IP & """" & ","
                 AuthTextRead(8) = "response=" & """" & Hash_Result & """" & ","
                 For i As Integer = 0 To (WORD_REALM.Length - 1)
                     If WORD_REALM(i).Contains("alg") Then

@@ -99,7 +99,7 @@ Module Gateway
             Dim sender As New IPEndPoint(IPAddress.Any, 0)
             Dim text As String = Encoding.GetEncoding("Shift_JIS").GetString(Sip.Receive(sender))
             Dim lines() As String = text.Split({vbCrLf}, StringSplitOptions.None)
-            Console.WriteLine("<-- " & lines(0))
+            Console.WriteLine("<-- " & lines(0) & If(lines(0).StartsWith("SIP/"), " (CSeq: " & Header(lines, "CSeq") & ")", ""))
             If lines(0).StartsWith("REGISTER ") Then Register(lines, sender)
         Loop
     End Sub
@@ -224,7 +224,7 @@ Module Gateway
         msg.Append("From: """ & LastCall(3) & """<sip:" & LastCall(3) & "@" & Address & ">;tag=" & LastCall(2) & vbCrLf)
         msg.Append("To: <sip:" & LastCall(0) & "@" & Address & ">" & vbCrLf)
         msg.Append("Call-ID: " & LastCall(1) & vbCrLf)
-        msg.Append("CSeq: " & If(method = "BYE", "2", "1") & " " & method & vbCrLf)
+        msg.Append("CSeq: " & If(method = "BYE", "102", "101") & " " & method & vbCrLf)
         If method = "INVITE" Then msg.Append("Contact: <sip:" & LastCall(3) & "@" & Address & ":5060>" & vbCrLf)
         msg.Append("Content-Length: 0" & vbCrLf & vbCrLf)
         Send(msg.ToString(), ext.Contact)

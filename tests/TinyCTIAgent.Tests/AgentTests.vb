@@ -136,14 +136,14 @@ Public Class AgentTests
         Dim waiting As Thread = StartReceiving()
         Try
             Dim shown As Integer = Popups().Length
-            Ring("invite 0312345678", "<-- SIP/2.0 100 Trying")
+            Ring("invite 0312345678", "<-- SIP/2.0 100 Trying (CSeq: 101 INVITE)")
             Assert.True(WaitUntil(Function() Log().Contains(":通知番号(From)：0312345678【山田太郎】")))
             Assert.True(WaitUntil(Function() Popups().Length > shown))
             Dim ended As Integer = Log().Split({":通話終了:"}, StringSplitOptions.None).Length
-            Ring("cancel", "<-- SIP/2.0 200 OK")
+            Ring("cancel", "<-- SIP/2.0 200 OK (CSeq: 101 CANCEL)")
             Ring("invite 09012345678", "<-- SIP/2.0 100 Trying")
             Assert.True(WaitUntil(Function() Log().Contains(":通知番号(From)：09012345678【発信者 不明】")))
-            Ring("bye", "<-- SIP/2.0 200 OK")
+            Ring("bye", "<-- SIP/2.0 200 OK (CSeq: 102 BYE)")
             Assert.True(WaitUntil(Function() Log().Split({":通話終了:"}, StringSplitOptions.None).Length = ended + 2))
         Finally
             waiting.Abort()
@@ -158,11 +158,11 @@ Public Class AgentTests
             Assert.True(WaitUntil(Function() Log().Contains(":通知番号(From)：0312345678【山田太郎】")))
             Dim busy As Integer = Gateway.Count("<-- SIP/2.0 486 Busy Here")
             Ring("invite 0120123456", "<-- SIP/2.0 100 Trying")
-            Assert.True(Gateway.WaitFor("<-- SIP/2.0 486 Busy Here", busy + 1))
-            Dim shown As Integer = Popups().Length
+            Assert.True(Gateway.WaitFor("<-- SIP/2.0 486 Busy Here (CSeq: 101 INVITE)", busy + 1))
             Gateway.Send("ack")
             Assert.True(WaitUntil(Function() Log().Contains(":通話中の為に受信出来ません。:")))
-            Assert.True(WaitUntil(Function() Popups().Length > shown))
+            Dim content = Function(f As Form) CStr(f.GetType().GetField("ContentText", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
+            Assert.True(WaitUntil(Function() Popups().Any(Function(f) content(f) = "0120-123456")), "the waiting call's popup shows another number")
             Ring("bye", "<-- SIP/2.0 200 OK")
         Finally
             waiting.Abort()

@@ -18,11 +18,14 @@ Public Class RuleTests
         Assert.Equal(expected, Ui.Get(Function() SplitTelNumber(number, "-")))
     End Sub
 
-    <Fact>
-    Public Sub SetResponse_FollowsTheRfc2617Digest()
+    <Theory>
+    <InlineData(", qop=""auth""", "7c250e73a6046dc2d5058e8da9fc671d")>
+    <InlineData("", "3d9ae34c9778edc7a35f2823f54fd64f")>
+    Public Sub SetResponse_FollowsTheRfc2617Digest(ByVal qop As String, ByVal expected As String)
         ' By hand: HA1 = MD5("user201:gateway:pass201") = d933400dff64e95ebce8482682e8037c,
         ' HA2 = MD5("REGISTER:sip:127.0.0.1") = 7f83831edc2db7fc4a41972f6cbb2683,
-        ' response = MD5(HA1 & ":abc123:00000001:0a4f1130:auth:" & HA2).
+        ' response = MD5(HA1 & ":abc123:00000001:0a4f1130:auth:" & HA2), or MD5(HA1 & ":abc123:" & HA2)
+        ' when the challenge has no qop.
         Dim response As String = Ui.Get(Function()
                                              Dim user As String = CTI_SIP_UserID, password As String = CTI_SIP_Password, server As String = CTI_Server_IP
                                              Dim field As FieldInfo = GetType(Cti_Module).GetField("REGI_Recv_Data", BindingFlags.NonPublic Or BindingFlags.Static)
@@ -30,7 +33,7 @@ Public Class RuleTests
                                              CTI_SIP_Password = "pass201"
                                              CTI_Server_IP = "127.0.0.1"
                                              field.SetValue(Nothing, "SIP/2.0 401 Unauthorized" & vbCrLf &
-                                                            "WWW-Authenticate: Digest realm=""gateway"", nonce=""abc123"", opaque=""x"", algorithm=MD5, qop=""auth""" & vbCrLf)
+                                                            "WWW-Authenticate: Digest realm=""gateway"", nonce=""abc123"", opaque=""x"", algorithm=MD5" & qop & vbCrLf)
                                              Dim result As String = ""
                                              SetResponse(result)
                                              CTI_SIP_UserID = user
@@ -38,7 +41,7 @@ Public Class RuleTests
                                              CTI_Server_IP = server
                                              Return result
                                          End Function)
-        Assert.Equal("7c250e73a6046dc2d5058e8da9fc671d", response)
+        Assert.Equal(expected, response)
     End Sub
 
     <Fact>

@@ -203,6 +203,8 @@ Public Class FrmMain
             'タイトルバーブラシグラデーション
             lgBrush = New Drawing2D.LinearGradientBrush(rectTitleBar, Color.White, Color.SandyBrown, Drawing2D.LinearGradientMode.Vertical)
             .FillPath(lgBrush, gpTitleArea)
+            gpTitle.Dispose()
+            gpTitleArea.Dispose()
             lgBrush.Dispose()
             lgBrush = Nothing
 
@@ -229,6 +231,7 @@ Public Class FrmMain
             'タイトル部のアイコン描画（必要ならば）
             If Me.Icon IsNot Nothing Then
                 'アイコンのビットマップを取得する
+                If bmpIcon IsNot Nothing Then bmpIcon.Dispose()
                 bmpIcon = Me.Icon.ToBitmap
 
                 Dim rectIcon As New Rectangle(0, 0, 0, 0) With {
@@ -277,6 +280,7 @@ Public Class FrmMain
             End If
             .DrawLine(drawPen, rectCloseIcon.X + 3, rectCloseIcon.Y + 3, rectCloseIcon.X + rectCloseIcon.Width - 3, rectCloseIcon.Y + rectCloseIcon.Height - 3)
             .DrawLine(drawPen, rectCloseIcon.X + rectCloseIcon.Width - 3, rectCloseIcon.Y + 3, rectCloseIcon.X + 3, rectCloseIcon.Y + rectCloseIcon.Height - 3)
+            drawPen.Dispose()
 
             ' The border lines are drawn at X+Width and Y+Height, so the rectangle grows by 1 to
             ' include them in hit tests and invalidation.
@@ -312,6 +316,7 @@ Public Class FrmMain
                 drawPen = New Pen(Color.FromArgb(16, 48, 107), 2)
             End If
             .DrawLine(drawPen, rectMinimizeIcon.X + 3, rectMinimizeIcon.Y + rectMinimizeIcon.Height - 3, rectMinimizeIcon.X + rectMinimizeIcon.Width - 2, rectMinimizeIcon.Y + rectMinimizeIcon.Height - 3)
+            drawPen.Dispose()
             ' Same 1 px growth as the close icon.
             rectMinimizeIcon.Width += 1
             rectMinimizeIcon.Height += 1
@@ -393,6 +398,7 @@ Public Class FrmMain
         gp.AddRectangle(New Rectangle(0, rectLeft.Height \ 2, Me.Width, Me.Height))
 
         Me.Region = New Region(gp)
+        gp.Dispose()
 
         '作成したビットマップをコントロールに描画
         e.Graphics.DrawImageUnscaled(bmp, 0, 0, Me.Width, Me.Height)
@@ -570,9 +576,11 @@ Public Class FrmMain
     End Function
 
     Private Sub FrmMain_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        ' The box offers only OK, so closing always goes on to CTI_End_cmd_Click, which ends the
-        ' process.
-        MessageBox.Show("終了してもいいですか？", "確認")
+        ' Cancel keeps the window; OK goes on to CTI_End_cmd_Click, which ends the process.
+        If MessageBox.Show("終了してもいいですか？", "確認", MessageBoxButtons.OKCancel) = DialogResult.Cancel Then
+            e.Cancel = True
+            Exit Sub
+        End If
         CTI_End_cmd_Click(CTI_End_cmd, Nothing)
 
     End Sub
@@ -869,7 +877,7 @@ Public Class FrmMain
             ' response has no second line, Tmp2 is Nothing here and Replace throws into the Catch
             ' below.
             Tmp2 = Tmp2.Replace("ConfList=", "")   '　ConfList=の削除
-            Dim lines() As String = Tmp2.Split(","c)   'カンマでSplit
+            Dim lines() As String = Tmp2.Split({","c}, StringSplitOptions.RemoveEmptyEntries)   'カンマでSplit
             If lines.Length = 0 Then
                 MsgBox("既にホームゲートウエイの内線が全て利用されています。" & vbCrLf & "内線番号に空きがありません。", MsgBoxStyle.Critical, "CTI_Agentシステム")
                 Me.Cursor = System.Windows.Forms.Cursors.Default
@@ -1053,7 +1061,7 @@ Public Class FrmMain
         Dim fileName As String = "Pelneto.exe"
         Dim numBytesRead As Integer = 0
         Dim numBytesToRead As Integer = MyStream.Length
-        Dim FileImage(MyStream.Length) As Byte
+        Dim FileImage(MyStream.Length - 1) As Byte
         ' The tool is written to the working directory under a fixed name, replacing any existing
         ' file. It is then run, waited for and deleted, and the UI thread blocks until it exits.
         If Dir(fileName) = "" Then

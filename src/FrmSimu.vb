@@ -17,6 +17,7 @@ Public Class FrmSimu
             Dim soundSimple As New SoundPlayer(ring_stream)
             soundSimple.PlaySync() '「同期した形で音声を再生するにはPlaySync、非同期での再生であればPlayLooping」
             soundSimple.Dispose()
+            ring_stream.Dispose()
         End If
 
         From_NO = FROMNO.Text
@@ -65,6 +66,7 @@ Public Class FrmSimu
         If Not Thread_Simulate Is Nothing Then
             If Not Thread_Simulate.ThreadState = ThreadState.Stopped Then
                 Thread_Simulate.Abort()                           'スレッド " Thread_Simulate " を強制終了
+                Thread_Simulate.Join()                            ' so that it no longer replaces Thread below
                 Thread_Simulate = Nothing                                   'メモリー解放
             End If
         End If
@@ -81,6 +83,7 @@ Public Class FrmSimu
     End Sub
 
     Private Sub Get_Data_DispTime_TextChanged(sender As Object, e As EventArgs) Handles Get_Data_DispTime.TextChanged
+        If Not IsHandleCreated Then Exit Sub    ' the designer's default, set while the window is built, is not carried over
         GetData_DispTime = Get_Data_DispTime.Text
         FrmMain.Get_Data_Disp_Time.Text = Get_Data_DispTime.Text
     End Sub

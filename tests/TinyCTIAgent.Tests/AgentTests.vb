@@ -212,8 +212,10 @@ Public Class AgentTests
     <Fact>
     Public Sub Simulation_ShowsTheTypedNumberInTheChosenStyle_AndCarriesTheSettingsOver()
         Dim shown As Integer = Popups().Length
+        Ui.Run(Sub() Main.Get_Data_Disp_Time.Text = "7")
         Ui.Post(Sub() Main.CTI_Simulation.PerformClick())
         Assert.True(WaitUntil(Function() Ui.Get(Function() Application.OpenForms.OfType(Of FrmSimu)().Any(Function(f) f.Visible))))
+        Assert.Equal("7", Ui.Get(Function() Main.Get_Data_Disp_Time.Text))     ' opening it keeps the main window's time
         Dim simu As FrmSimu = Ui.Get(Function() Application.OpenForms.OfType(Of FrmSimu)().Single())
         Dim button As Rectangle = Ui.Get(Function() simu.Start_Btn.RectangleToScreen(simu.Start_Btn.ClientRectangle))
         Click(button.X + 20, button.Y + 10)                 ' no number: its message, above the simulation window

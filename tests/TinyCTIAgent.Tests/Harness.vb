@@ -82,8 +82,8 @@ Public Class GatewayProcess
     Private ReadOnly Proc As Process
     Private ReadOnly Lines As New List(Of String)
 
-    Public Sub New()
-        Dim info As New ProcessStartInfo("mono", "Gateway.exe 127.0.0.1") With {
+    Public Sub New(Optional ByVal extensions As String = "")
+        Dim info As New ProcessStartInfo("mono", "Gateway.exe 127.0.0.1 " & extensions) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = TestDir}
         Proc = Process.Start(info)
         AddHandler Proc.OutputDataReceived, Sub(s, e)

@@ -61,18 +61,25 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub FirstRun_TakesAnExtensionFromTheGateway_OrEndsWithItsMessage()
-        Using gateway As New GatewayProcess(), agent As New AgentProcess()
-            agent.Start()
-            WaitForWindow(DialogTitle)
-            Keys(DialogTitle, "", "Escape")
-            WaitForWindow(MainTitle)
-            Assert.True(gateway.WaitFor("<-- POST /cas_tel_conf/"))
-            Dim expected As String = IniText("My_No", "201", "My_Port", "25060", "Server_IP", "127.0.0.1", "Server_Port", "5060",
-                                             "SIP_UserID", "user201", "SIP_Password", "pass201", "Get_Data_Disp_Time", "5",
-                                             "Debug_SW", "0", "Sound_SW", "1", "PopupWin_SW", "0")
-            Assert.True(WaitUntil(Function() agent.Text("CTIAgent.ini").Replace(vbCr, "") = expected.Replace(vbCr, "")), agent.Text("CTIAgent.ini"))
+        Using gateway As New GatewayProcess("201:user201:pass201")
+            Using agent As New AgentProcess()
+                agent.Start()
+                WaitForWindow(DialogTitle)
+                Keys(DialogTitle, "", "Escape")
+                WaitForWindow(MainTitle)
+                Assert.True(gateway.WaitFor("<-- POST /cas_tel_conf/"))
+                Dim expected As String = IniText("My_No", "201", "My_Port", "25060", "Server_IP", "127.0.0.1", "Server_Port", "5060",
+                                                 "SIP_UserID", "user201", "SIP_Password", "pass201", "Get_Data_Disp_Time", "5",
+                                                 "Debug_SW", "0", "Sound_SW", "1", "PopupWin_SW", "0")
+                Assert.True(WaitUntil(Function() agent.Text("CTIAgent.ini").Replace(vbCr, "") = expected.Replace(vbCr, "")), agent.Text("CTIAgent.ini"))
+            End Using
+            EndsWithTheGatewayMessage()                 ' no free extension is left
+            Assert.Equal(1, gateway.Count("<-- POST /cas_tel_conf/"))
         End Using
+        EndsWithTheGatewayMessage()                     ' no gateway answers
+    End Sub
 
+    Private Shared Sub EndsWithTheGatewayMessage()
         Using agent As New AgentProcess()
             agent.Start()
             WaitForWindow(DialogTitle)

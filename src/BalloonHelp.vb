@@ -24,7 +24,7 @@ Public Class BalloonHelp
         Font = New Font("MS P ゴシック", 9)
         ' Sized to the whole help text, with room for the margin, the outline and the tail.
         ' Measured on a bitmap: CreateGraphics would make the window here, before it is placed.
-        Using g As Graphics = Graphics.FromImage(New Bitmap(1, 1))
+        Using bmp As New Bitmap(1, 1), g As Graphics = Graphics.FromImage(bmp)
             Dim needed As Size = Drawing.Size.Ceiling(g.MeasureString(HelpText, Font))
             Size = New Size(needed.Width + 14, needed.Height + 14 + TailSize)
         End Using

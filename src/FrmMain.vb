@@ -170,22 +170,22 @@ Public Class FrmMain
             Dim titleSize As SizeF
             titleSize = .MeasureString(Me.Text, TitleFont)
             '上記より、タイトルバーの大きさを（タイトル文字の高さ＋6）計算する
-            Dim rectNiagaraSize As Size
-            rectNiagaraSize = New Size
-            rectNiagaraSize.Width = Me.Width
+            Dim rectTitleBarSize As Size
+            rectTitleBarSize = New Size
+            rectTitleBarSize.Width = Me.Width
             ' Title bar height is the text height plus 6, e.g. 14 px text gives 20.
-            rectNiagaraSize.Height = Convert.ToInt32(titleSize.Height) + 6
+            rectTitleBarSize.Height = Convert.ToInt32(titleSize.Height) + 6
             '本体部分の大きさ
-            Dim rectNiagaraSaraSize As Size
-            rectNiagaraSaraSize = New Size
-            rectNiagaraSaraSize.Width = Me.Width
-            rectNiagaraSaraSize.Height = Me.Height - rectNiagaraSize.Height
+            Dim rectBodySize As Size
+            rectBodySize = New Size
+            rectBodySize.Width = Me.Width
+            rectBodySize.Height = Me.Height - rectTitleBarSize.Height
 
 
             'タイトルバーの大きさから、矩形位置を算出
-            rectTitleBar = New Rectangle(0, 0, rectNiagaraSize.Width, rectNiagaraSize.Height)
+            rectTitleBar = New Rectangle(0, 0, rectTitleBarSize.Width, rectTitleBarSize.Height)
             'タイトルバーの直下の本体部分の矩形
-            rectBody = New Rectangle(0, rectNiagaraSize.Height, rectNiagaraSaraSize.Width, rectNiagaraSaraSize.Height)
+            rectBody = New Rectangle(0, rectTitleBarSize.Height, rectBodySize.Width, rectBodySize.Height)
 
             'ウインドのタイトル部分を作成する
             Dim gpTitle As New Drawing2D.GraphicsPath

@@ -402,18 +402,37 @@ Module Cti_Module
             LogText_SW = 1
 
             If Recv_String_Data.Contains("INVITE sip") Then
+                Dim r2 As New StringReader(REGI_Recv_Data)
+                Line_Cnt = 0
+                ' "who" is the same value UserName returns for no match, so an INVITE without
+                ' a quoted From line shows as an unknown caller.
+                From_NO = "who"
+                From_User_Name = "発信者 不明"
+                While r2.Peek() > -1
+                    TextReadTmp2 = r2.ReadLine
+
+                    If Line_Cnt = 0 Then
+                        Line_Cnt = 1
+                    End If
+                    ' Only a quoted display name is parsed: From:
+                    ' "0312345678"<sip:0312345678@host> gives 0312345678. Mid(…, 7) drops the
+                    ' six characters "From: ", and any character between the closing quote and
+                    ' "<sip" stays in From_NO.
+                    If Mid(TextReadTmp2, 1, 7) = "From: """ Then
+                        Dim SipPos As Integer = TextReadTmp2.LastIndexOf("<sip")
+                        If SipPos >= 0 Then
+                            From_NO = Mid(TextReadTmp2, 1, SipPos)
+                            From_NO = Mid(From_NO, 7).Replace("""", "")
+                        End If
+                    End If
+                End While
+                r2.Close()
+
                 ' A second INVITE during a call gets 100 Trying and then 486 Busy Here. SW_486 = 1
-                ' makes the following ACK show the waiting-call popup.
+                ' makes the following ACK show the waiting-call popup for the From_NO parsed above.
                 If From_TelNo <> String.Empty Then
                     ' Must be set before the replies, which read it.
                     SaveREGI_Data3 = REGI_Recv_Data
-                    ' The waiting caller, parsed as below, is the one the ACK's popup shows.
-                    From_NO = "who"
-                    For Each TextReadTmp2 In SaveREGI_Data3.Split({vbCrLf}, StringSplitOptions.None)
-                        If Mid(TextReadTmp2, 1, 7) = "From: """ AndAlso TextReadTmp2.LastIndexOf("<sip") >= 0 Then
-                            From_NO = Mid(Mid(TextReadTmp2, 1, TextReadTmp2.LastIndexOf("<sip")), 7).Replace("""", "")
-                        End If
-                    Next
                     INVITE_100Trying()
 
                     Send_486Busy()
@@ -421,32 +440,6 @@ Module Cti_Module
                 Else
                     SaveREGI_Data3 = REGI_Recv_Data
                     INVITE_100Trying()
-
-                    Dim r2 As New StringReader(REGI_Recv_Data)
-                    Line_Cnt = 0
-                    ' "who" is the same value UserName returns for no match, so an INVITE without
-                    ' a quoted From line shows as an unknown caller.
-                    From_NO = "who"
-                    From_User_Name = "発信者 不明"
-                    While r2.Peek() > -1
-                        TextReadTmp2 = r2.ReadLine
-
-                        If Line_Cnt = 0 Then
-                            Line_Cnt = 1
-                        End If
-                        ' Only a quoted display name is parsed: From:
-                        ' "0312345678"<sip:0312345678@host> gives 0312345678. Mid(…, 7) drops the
-                        ' six characters "From: ", and any character between the closing quote and
-                        ' "<sip" stays in From_NO.
-                        If Mid(TextReadTmp2, 1, 7) = "From: """ Then
-                            Dim SipPos As Integer = TextReadTmp2.LastIndexOf("<sip")
-                            If SipPos >= 0 Then
-                                From_NO = Mid(TextReadTmp2, 1, SipPos)
-                                From_NO = Mid(From_NO, 7).Replace("""", "")
-                            End If
-                        End If
-                    End While
-                    r2.Close()
 
                     ' PlaySync blocks until the ring sound ends, so the popup appears only
                     ' afterwards.
